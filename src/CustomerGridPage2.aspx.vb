@@ -1,0 +1,299 @@
+Imports System
+Imports System.Data
+Imports System.Data.OleDb
+Imports System.Web.UI.WebControls
+Imports System.Web.UI.WebControls.DataGridItem
+
+''' <summary>
+''' Grid page over the Customers rows whose CustomerID is above 45. Every insert, update and delete
+''' goes straight to the Access file, and the grid is then reloaded from it.
+''' </summary>
+Public Class CustomerGridPage2
+    Inherits System.Web.UI.Page
+
+#Region " Web Form Designer Generated Code "
+
+    'The Web Form Designer requires the following declaration.
+    Protected WithEvents lblMessage As System.Web.UI.WebControls.Label
+    Protected WithEvents btnAddRow As System.Web.UI.WebControls.Button
+    Protected WithEvents DataGrid1 As System.Web.UI.WebControls.DataGrid
+
+    'NOTE: The following placeholder declaration is required by the Web Form Designer.
+    'Do not delete or move it.
+    Private designerPlaceholderDeclaration As System.Object
+
+    <System.Diagnostics.DebuggerStepThrough()> Private Sub InitializeComponent()
+
+    End Sub
+
+    Private Sub Page_Init(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Init
+        'CODEGEN: The Web Form Designer requires this method call.
+        InitializeComponent()
+    End Sub
+
+#End Region
+
+    Dim mdt As DataTable
+    Dim IsEditing As Boolean = False
+    Const conSessionKey As String = "dg4DataTable"
+
+    Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+        ' The table is refilled from the database on every request, postbacks included. The grid
+        ' is bound only on first load and otherwise comes back from view state until a handler
+        ' rebinds it.
+        CreateDataTable()
+        If Not IsPostBack Then
+            BindDataGrid()
+        End If
+    End Sub
+
+    Private Sub DataGrid1_ItemDataBound(ByVal sender As Object, ByVal e As System.Web.UI.WebControls.DataGridItemEventArgs) Handles DataGrid1.ItemDataBound
+
+        If (e.Item.ItemType = ListItemType.Item) OrElse (e.Item.ItemType = ListItemType.AlternatingItem) Then
+
+            ' Cell 5 must hold the delete button. If the confirm box is cancelled, the click
+            ' returns false and no postback is made.
+            Dim b As Button = CType(e.Item.Cells(5).Controls(0), Button)
+            b.Attributes.Add("onclick", "return confirm('削除してよろしいですか？')")
+
+        ElseIf e.Item.ItemType = ListItemType.Footer Then
+            If DataGrid1.ShowFooter Then
+                ' Cells are removed from the highest index down, because RemoveAt shifts later
+                ' cells left. The one cell left then spans all six columns.
+                e.Item.Cells.RemoveAt(5)
+                e.Item.Cells.RemoveAt(4)
+                e.Item.Cells.RemoveAt(3)
+                e.Item.Cells.RemoveAt(2)
+                e.Item.Cells.RemoveAt(1)
+                e.Item.Cells(0).ColumnSpan = 6
+            End If
+        End If
+    End Sub
+
+    Private Sub DataGrid1_ItemCommand(ByVal source As Object, ByVal e As System.Web.UI.WebControls.DataGridCommandEventArgs) Handles DataGrid1.ItemCommand
+        ' The grid raises ItemCommand before the Edit, Update, Cancel or Delete event, so
+        ' IsEditing is already set when those handlers test it.
+        CheckIsEditing(e.CommandName)
+    End Sub
+
+    Private Sub DataGrid1_EditCommand(ByVal source As Object, ByVal e As System.Web.UI.WebControls.DataGridCommandEventArgs) Handles DataGrid1.EditCommand
+        ' IsEditing is a plain field, so it starts False on every request and only CheckIsEditing
+        ' sets it.
+        If IsEditing Then Exit Sub
+
+        DataGrid1.ShowFooter = False
+        DataGrid1.EditItemIndex = e.Item.ItemIndex
+
+        BindDataGrid()
+    End Sub
+
+    Private Sub DataGrid1_UpdateCommand(ByVal source As Object, ByVal e As System.Web.UI.WebControls.DataGridCommandEventArgs) Handles DataGrid1.UpdateCommand
+        ' Cells 1 to 3 are edited columns whose first control is the TextBox shown in edit mode.
+        Dim tbxCompName As TextBox = e.Item.Cells(1).Controls(0)
+        Dim tbxContName As TextBox = e.Item.Cells(2).Controls(0)
+        Dim tbxPhone As TextBox = e.Item.Cells(3).Controls(0)
+
+        If AddingNew Then
+            InsertRecord(tbxCompName.Text, tbxContName.Text, tbxPhone.Text)
+        Else
+            Dim intRowID As Integer = DataGrid1.DataKeys(e.Item.ItemIndex)
+            UpdateRecord(tbxCompName.Text, tbxContName.Text, tbxPhone.Text, intRowID)
+        End If
+
+        ' AddingNewフラグをリセット
+
+        AddingNew = False
+        DataGrid1.ShowFooter = True
+        DataGrid1.EditItemIndex = -1
+        ' Reloading replaces the local row, including a negative local CustomerID, with what the
+        ' database now holds.
+        CreateDataTable()
+        BindDataGrid()
+    End Sub
+
+    Private Sub DataGrid1_CancelCommand(ByVal source As Object, ByVal e As System.Web.UI.WebControls.DataGridCommandEventArgs) Handles DataGrid1.CancelCommand
+
+        If AddingNew Then
+            mdt.Rows(mdt.Rows.Count - 1).RejectChanges()
+            Session(conSessionKey) = mdt
+            '行を追加しただけなので、Cancelでは更新ないので、それをもとに戻す
+            '更新は操作者に行なって欲しいから
+        End If
+
+        ' AddingNewフラグをリセット
+        AddingNew = False
+
+        DataGrid1.ShowFooter = True
+        DataGrid1.EditItemIndex = -1
+
+        BindDataGrid()
+    End Sub
+
+    Private Sub DataGrid1_DeleteCommand(ByVal source As Object, ByVal e As System.Web.UI.WebControls.DataGridCommandEventArgs) Handles DataGrid1.DeleteCommand
+        If IsEditing Then Exit Sub
+
+        Dim intRowID As Integer = DataGrid1.DataKeys(e.Item.ItemIndex)
+        DeleteRecord(intRowID)
+        CreateDataTable()
+        BindDataGrid()
+    End Sub
+
+    Sub btnAddRow_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnAddRow.Click
+        ' A button outside the grid raises no ItemCommand, so the editing check is made here.
+        CheckIsEditing("AddRow")
+        If IsEditing = True Then Exit Sub
+
+        Dim mdr As DataRow = mdt.NewRow
+        ' The new row takes the next local auto-increment value (-1, then -2), which cannot equal
+        ' any loaded CustomerID, since all of those are above 45.
+        mdt.Rows.Add(mdr)
+
+        ' 新しい行を追加したことを示すAddingNewフラグをセット
+        AddingNew = True
+
+        Session(conSessionKey) = mdt
+        DataGrid1.ShowFooter = False
+        ' Items.Count before rebinding is the index just past the last shown row, so with 10 rows
+        ' shown the appended row at index 10 opens for editing.
+        DataGrid1.EditItemIndex = DataGrid1.Items.Count
+
+        ' 表示をリフレッシュ
+        BindDataGrid()
+    End Sub
+
+    Sub BindDataGrid()
+        With DataGrid1
+            ' DataKeyField must be set before DataBind so DataKeys holds each row's CustomerID.
+            .DataKeyField = "CustomerID"
+            .DataSource = mdt
+            .DataBind()
+        End With
+    End Sub
+
+    Private Function UpdateRecord(ByVal strCompanyName As String, ByVal strContactName As String, _
+                                      ByVal strPhone As String, ByVal intCustomerID As Integer) As Integer
+
+        ' OLE DB matches the ? markers by position, not by name, so parameters must be added in
+        ' this order: the three SET values, then CustomerID. The count returned is 0 when no row
+        ' has that ID.
+        Const strSQL As String = "UPDATE Customers " & _
+            "SET CompanyName=?, ContactName=?, " & _
+            "Phone=? WHERE CustomerID=?"
+
+        ' update the Customers table using the passed-in values
+        Dim strConnect As String = String.Format("PROVIDER=Microsoft.Jet.OLEDB.4.0;DATA Source={0}", _
+                                  Server.MapPath("~/webdb/Nwind.mdb"))
+
+        Dim cn As New OleDbConnection(strConnect)
+        Dim cmd As New OleDbCommand(strSQL, cn)
+        cmd.Parameters.Add(New OleDbParameter("@CompanyName", strCompanyName))
+        cmd.Parameters.Add(New OleDbParameter("@ContactName", strContactName))
+        cmd.Parameters.Add(New OleDbParameter("@Phone", strPhone))
+        cmd.Parameters.Add(New OleDbParameter("@CustomerID", intCustomerID))
+
+        cn.Open()
+        Dim intRowsAffected As Integer = cmd.ExecuteNonQuery
+        cn.Close()
+        Return intRowsAffected
+    End Function
+
+    Private Function DeleteRecord(ByVal intCustomerID As Integer) As String
+
+        Const strSQL As String = "DELETE FROM Customers WHERE CustomerID={0}"
+        ' The count is returned as text, "0" when nothing was deleted.
+        Dim strRealSQL As String = String.Format(strSQL, intCustomerID.ToString)
+        Dim strConnect As String = String.Format("PROVIDER=Microsoft.Jet.OLEDB.4.0;DATA Source={0}", _
+                                                  Server.MapPath("~/webdb/Nwind.mdb"))
+        Dim cn As New OleDbConnection(strConnect)
+        Dim cmd As New OleDbCommand(strRealSQL, cn)
+
+        cn.Open()
+        Dim intRowsAffected As Integer = cmd.ExecuteNonQuery
+        cn.Close()
+        Return CStr(intRowsAffected)
+    End Function
+
+    Private Function InsertRecord(ByVal strCompanyName As String, ByVal strContactName As String, _
+                                      ByVal strPhone As String) As Integer
+        Dim strRealSQL As String = "INSERT INTO Customers (CompanyName, ContactName, Phone) VALUES (?,?,?)"
+        Dim strConnect As String = String.Format("PROVIDER=Microsoft.Jet.OLEDB.4.0;DATA Source={0}", _
+                                   Server.MapPath("~/webdb/Nwind.mdb"))
+
+        Dim cn As New OleDbConnection(strConnect)
+        Dim cmd As New OleDbCommand(strRealSQL, cn)
+        cmd.Parameters.Add(New OleDbParameter("@CompanyName", strCompanyName))
+        cmd.Parameters.Add(New OleDbParameter("@ContactName", strContactName))
+        cmd.Parameters.Add(New OleDbParameter("@Phone", strPhone))
+
+        cn.Open()
+        Dim intRowsAffected As Integer = cmd.ExecuteNonQuery
+        cn.Close()
+        Return intRowsAffected
+    End Function
+
+    Sub CreateDataTable()
+
+        '＜＜９.２．４＞＞
+        Dim oleCmd As String = _
+            "Select CustomerID, CompanyName, ContactName, Phone From Customers Where CustomerID > 45 Order by CustomerID"
+
+        Dim cn As New OleDbConnection(String.Format("PROVIDER=Microsoft.Jet.OLEDB.4.0;DATA Source={0}", _
+                                Server.MapPath("~/webdb/Nwind.mdb")))
+
+        Dim da As New OleDbDataAdapter(oleCmd, cn)
+
+        mdt = New DataTable
+
+        da.Fill(mdt)
+
+        ' CustomerIDカラムをオートインクリメントカラムそしてプライマリキーに設定
+        Dim col As DataColumn = mdt.Columns("CustomerID")
+        With col
+            .AutoIncrement = True
+            .AutoIncrementSeed = -1
+            .AutoIncrementStep = -1
+        End With
+
+        Dim keys(0) As DataColumn
+        keys(0) = col
+        ' With CustomerID as primary key, adding a row whose ID is already in the table raises a
+        ' constraint error.
+        mdt.PrimaryKey = keys
+
+        Session(conSessionKey) = mdt
+    End Sub
+
+
+    ''' <summary>
+    ''' While a row is in edit mode only Update and Cancel go through. Any other command shows the
+    ''' unsaved-edit warning and sets IsEditing.
+    ''' </summary>
+    Sub CheckIsEditing(ByVal strCommandName As String)
+        If DataGrid1.EditItemIndex <> -1 Then
+            If strCommandName <> "Cancel" AndAlso strCommandName <> "Update" Then
+                lblMessage.Text = "編集中のデータがまだ保存されていません！"
+                IsEditing = True
+            End If
+        End If
+    End Sub
+
+    Property AddingNew() As Boolean
+        Get
+            ' A missing view state entry, as on first load, reads as False.
+            Dim blnAddingNew As Object = ViewState("AddingNew")
+
+            If blnAddingNew Is Nothing Then
+                Return False
+            Else
+                Return CBool(blnAddingNew)
+            End If
+        End Get
+
+        Set(ByVal Value As Boolean)
+            ' AddingNewフラグをビューステートにセット
+            ViewState("AddingNew") = Value
+        End Set
+    End Property
+
+
+End Class
