@@ -7,6 +7,7 @@ port=${1:-8080}
 fcgi_port=$((port + 1000))
 site=$here/src
 dotnet build "$site/CustomerGrid.vbproj" -nologo -v q
+[ -f "$site/webdb/Nwind.mdb" ] || sqlite3 "$site/webdb/Nwind.mdb" < "$site/webdb/Nwind.sql"
 run=$(mktemp -d)
 chmod 755 "$run"
 mkdir -m 777 "$run/body" "$run/fastcgi"

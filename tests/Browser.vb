@@ -19,7 +19,7 @@ Public Class Browser
 
     ''' <summary>Clicks the link or push button labelled <paramref name="label"/> in the grid row whose first cell is <paramref name="key"/>.</summary>
     Public Function Click(key As String, label As String) As String
-        Dim tr As String = Row(key)
+        Dim tr As String = WebUtility.HtmlDecode(Row(key))
         Dim link As Match = Regex.Match(tr, "__doPostBack\('([^']+)',''\)""[^>]*>" & label & "</a>")
         If link.Success Then Return Post(link.Groups(1).Value, Nothing)
         Return Press(Regex.Match(tr, "<input[^>]*value=""" & label & """[^>]*>").Value)
