@@ -206,6 +206,7 @@ Public Class DeletableGridPage
             Catch ex As DBConcurrencyException
                 'エラー処理
                 lblMessage.Text = "他のユーザーから変更されています！ 再試行してください..."
+                mdt = Nothing
 
             Catch ex As Exception
                 'エラー処理

@@ -11,9 +11,18 @@
     <asp:DataGrid id="DataGrid1" runat="server" AutoGenerateColumns="False">
       <Columns>
         <asp:BoundColumn DataField="CustomerID" HeaderText="CustomerID" ReadOnly="True" />
-        <asp:BoundColumn DataField="CompanyName" HeaderText="CompanyName" />
-        <asp:BoundColumn DataField="ContactName" HeaderText="ContactName" />
-        <asp:BoundColumn DataField="Phone" HeaderText="Phone" />
+        <asp:TemplateColumn HeaderText="CompanyName">
+          <ItemTemplate><%# DataBinder.Eval(Container.DataItem, "CompanyName") %></ItemTemplate>
+          <EditItemTemplate><asp:TextBox runat="server" Text='<%# DataBinder.Eval(Container.DataItem, "CompanyName") %>' /></EditItemTemplate>
+        </asp:TemplateColumn>
+        <asp:TemplateColumn HeaderText="ContactName">
+          <ItemTemplate><%# DataBinder.Eval(Container.DataItem, "ContactName") %></ItemTemplate>
+          <EditItemTemplate><asp:TextBox runat="server" Text='<%# DataBinder.Eval(Container.DataItem, "ContactName") %>' /></EditItemTemplate>
+        </asp:TemplateColumn>
+        <asp:TemplateColumn HeaderText="Phone">
+          <ItemTemplate><%# DataBinder.Eval(Container.DataItem, "Phone") %></ItemTemplate>
+          <EditItemTemplate><asp:TextBox runat="server" Text='<%# DataBinder.Eval(Container.DataItem, "Phone") %>' /></EditItemTemplate>
+        </asp:TemplateColumn>
         <asp:EditCommandColumn EditText="Edit" UpdateText="Update" CancelText="Cancel" />
       </Columns>
     </asp:DataGrid>

@@ -15,10 +15,7 @@ Public Class EditableGridPageTests
 
     <Fact>
     Public Sub UpdateSavesTheEditedRow()
-        EditAndUpdate("47", "日本商事", "山田 太郎", "03-1234-5678")
-        Assert.Equal("日本商事|山田 太郎|03-1234-5678", Customer("47"))
-        AssertNotEditing()
-        AssertListsCustomers()
+        AssertUpdateSaves()
     End Sub
 
     <Fact>
@@ -33,21 +30,13 @@ Public Class EditableGridPageTests
 
     <Fact>
     Public Sub EditOfAnotherRowWhileEditingIsRefused()
-        Browser.Click("47", "Edit")
-        Browser.Click("49", "Edit")
-        Assert.Equal(Unsaved, Browser.Message())
-        Assert.Contains("type=""text""", Browser.Row("47"))
+        AssertRefusedWhileEditing(Sub() Browser.Click("49", "Edit"))
         Assert.DoesNotContain("type=""text""", Browser.Row("49"))
     End Sub
 
     <Fact>
     Public Sub ConflictingUpdateSavesNothingAndReloads()
-        Browser.Click("47", "Edit")
-        Sql("UPDATE Customers SET CompanyName = 'Elsewhere' WHERE CustomerID = 47")
-        Browser.Type(0, "Mine")
-        Browser.Click("47", "Update")
-        Assert.Equal(Conflict, Browser.Message())
-        Assert.Equal("Elsewhere", Sql("SELECT CompanyName FROM Customers WHERE CustomerID = 47"))
+        AssertConflictRefused()
         AssertListsCustomers()
         Browser.Click("47", "Edit")
         Assert.Contains("value=""Elsewhere""", Browser.Row("47"))
