@@ -37,6 +37,11 @@ Public Class Browser
         Html = Html.Replace(input, Regex.Replace(input, "value=""[^""]*""", "").Replace("<input", $"<input value=""{WebUtility.HtmlEncode(text)}"""))
     End Sub
 
+    ''' <summary>Selects the option of the given value in the page's list.</summary>
+    Public Sub Choose(value As String)
+        Html = Html.Replace(" selected=""selected""", "").Replace($"<option value=""{value}"">", $"<option selected=""selected"" value=""{value}"">")
+    End Sub
+
     ''' <summary>The grid row whose first cell is key, or the one with text inputs when key is Nothing.</summary>
     Public Function Row(key As String) As String
         Return Regex.Matches(Html, "<tr[^>]*>.*?</tr>", RegexOptions.Singleline).Cast(Of Match)().Select(Function(m) m.Value).First(
