@@ -13,8 +13,7 @@ Public Class ProductGridPageTests
 
     <Fact>
     Public Sub ListsTheProductsAbove120()
-        Assert.Equal(Sql("SELECT ProductID, ProductName, UnitPrice, CategoryID FROM Products WHERE ProductID > 120 ORDER BY ProductID"),
-                     String.Join(vbLf, Browser.Rows().Select(Function(r) String.Join("|", r.Take(4)))))
+        Assert.Equal(Sql("SELECT ProductID, ProductName, UnitPrice, CategoryID FROM Products WHERE ProductID > 120 ORDER BY ProductID"), Shown())
     End Sub
 
     <Fact>
