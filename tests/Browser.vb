@@ -21,7 +21,7 @@ Public Class Browser
     Public Function Click(key As String, label As String) As String
         Dim tr As String = WebUtility.HtmlDecode(Row(key))
         Dim link As Match = Regex.Match(tr, "__doPostBack\('([^']+)',''\)""[^>]*>" & label & "</a>")
-        If link.Success Then Return Post(link.Groups(1).Value, Nothing)
+        If link.Success Then Return Post(link.Groups(1).Value)
         Return Press(Regex.Match(tr, "<input[^>]*value=""" & label & """[^>]*>").Value)
     End Function
 
@@ -31,7 +31,7 @@ Public Class Browser
         Return Post("", Attr(button, "name"), Attr(button, "value"))
     End Function
 
-    ''' <summary>Types into the text input named after the given cell of the row in edit mode.</summary>
+    ''' <summary>Types into the text input of the given number (from 0) in the row in edit mode.</summary>
     Public Sub Type(cell As Integer, text As String)
         Dim input As String = Regex.Matches(Row(Nothing), "<input[^>]*type=""text""[^>]*>")(cell).Value
         Html = Html.Replace(input, Regex.Replace(input, "value=""[^""]*""", "").Replace("<input", $"<input value=""{WebUtility.HtmlEncode(text)}"""))
