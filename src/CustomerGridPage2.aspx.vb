@@ -113,7 +113,7 @@ Public Class CustomerGridPage2
 
     Private Sub DataGrid1_CancelCommand(ByVal source As Object, ByVal e As System.Web.UI.WebControls.DataGridCommandEventArgs) Handles DataGrid1.CancelCommand
 
-        If AddingNew Then
+        If AddingNew AndAlso mdt.Rows.Count > 0 Then
             mdt.Rows(mdt.Rows.Count - 1).RejectChanges()
             Session(conSessionKey) = mdt
             '行を追加しただけなので、Cancelでは更新ないので、それをもとに戻す
@@ -192,8 +192,12 @@ Public Class CustomerGridPage2
         cmd.Parameters.Add(New OleDbParameter("@CustomerID", intCustomerID))
 
         cn.Open()
-        Dim intRowsAffected As Integer = cmd.ExecuteNonQuery
-        cn.Close()
+        Dim intRowsAffected As Integer
+        Try
+            intRowsAffected = cmd.ExecuteNonQuery
+        Finally
+            cn.Close()
+        End Try
         Return intRowsAffected
     End Function
 
@@ -208,8 +212,12 @@ Public Class CustomerGridPage2
         Dim cmd As New OleDbCommand(strRealSQL, cn)
 
         cn.Open()
-        Dim intRowsAffected As Integer = cmd.ExecuteNonQuery
-        cn.Close()
+        Dim intRowsAffected As Integer
+        Try
+            intRowsAffected = cmd.ExecuteNonQuery
+        Finally
+            cn.Close()
+        End Try
         Return CStr(intRowsAffected)
     End Function
 
@@ -226,8 +234,12 @@ Public Class CustomerGridPage2
         cmd.Parameters.Add(New OleDbParameter("@Phone", strPhone))
 
         cn.Open()
-        Dim intRowsAffected As Integer = cmd.ExecuteNonQuery
-        cn.Close()
+        Dim intRowsAffected As Integer
+        Try
+            intRowsAffected = cmd.ExecuteNonQuery
+        Finally
+            cn.Close()
+        End Try
         Return intRowsAffected
     End Function
 

@@ -188,8 +188,12 @@ Public Class ProductGridPage
 
         con.Open()
         ' Count is 0 when no product has this ProductID.
-        Dim count As Integer = cmd.ExecuteNonQuery
-        con.Close()
+        Dim count As Integer
+        Try
+            count = cmd.ExecuteNonQuery
+        Finally
+            con.Close()
+        End Try
 
         Return count
 
@@ -204,8 +208,12 @@ Public Class ProductGridPage
         Dim cmd As OleDbCommand = New OleDbCommand(strSQL, con)
 
         con.Open()
-        Dim count As Integer = cmd.ExecuteNonQuery
-        con.Close()
+        Dim count As Integer
+        Try
+            count = cmd.ExecuteNonQuery
+        Finally
+            con.Close()
+        End Try
 
         Return CStr(count)
 

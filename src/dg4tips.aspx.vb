@@ -112,7 +112,7 @@ Public Class dg4tips
 
     Private Sub DataGrid1_CancelCommand(ByVal source As Object, ByVal e As System.Web.UI.WebControls.DataGridCommandEventArgs) Handles DataGrid1.CancelCommand
 
-        If AddingNew Then
+        If AddingNew AndAlso mdt.Rows.Count > 0 Then
             mdt.Rows(mdt.Rows.Count - 1).RejectChanges()
             Session(conSessionKey) = mdt
             '行を追加しただけなので、Cancelでは更新ないので、それをもとに戻す
@@ -197,8 +197,12 @@ Public Class dg4tips
         cmd.Parameters.Add(New OleDbParameter("@ConcurrencyID", intConcurrencyID))
 
         cn.Open()
-        Dim intRowsAffected As Integer = cmd.ExecuteNonQuery
-        cn.Close()
+        Dim intRowsAffected As Integer
+        Try
+            intRowsAffected = cmd.ExecuteNonQuery
+        Finally
+            cn.Close()
+        End Try
         Return intRowsAffected
 
     End Function
@@ -219,8 +223,12 @@ Public Class dg4tips
         Dim cmd As New OleDbCommand(strRealSQL, cn)
 
         cn.Open()
-        Dim intRowsAffected As Integer = cmd.ExecuteNonQuery
-        cn.Close()
+        Dim intRowsAffected As Integer
+        Try
+            intRowsAffected = cmd.ExecuteNonQuery
+        Finally
+            cn.Close()
+        End Try
 
         Return CStr(intRowsAffected)
 
@@ -240,8 +248,12 @@ Public Class dg4tips
         cmd.Parameters.Add(New OleDbParameter("@Phone", strPhone))
 
         cn.Open()
-        Dim intRowsAffected As Integer = cmd.ExecuteNonQuery
-        cn.Close()
+        Dim intRowsAffected As Integer
+        Try
+            intRowsAffected = cmd.ExecuteNonQuery
+        Finally
+            cn.Close()
+        End Try
 
         Return intRowsAffected
 
