@@ -48,7 +48,7 @@ Public Class CustomerGridPage
 
     ''' <summary>
     ''' The adapter and builder are rebuilt on every request; only the table carries over, through
-    ''' Session. If that entry is gone, mdt stays Nothing until BindDataGrid refills it.
+    ''' Session. If that entry is gone, a postback refills it, with a new row again while adding.
     ''' </summary>
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         ' データベースへの接続情報や SQL文
@@ -71,6 +71,11 @@ Public Class CustomerGridPage
         Else
             ' ポスト バックの場合、dtをsessionから再取得する
             mdt = DirectCast(Session(conSessionKey), DataTable)
+            ' sessionが切れていれば、dbから再取得し、追加中の行も作り直す
+            If mdt Is Nothing Then
+                CreateDataTable()
+                If AddingNew Then mdt.Rows.Add(mdt.NewRow())
+            End If
         End If
 
     End Sub
@@ -126,8 +131,8 @@ Public Class CustomerGridPage
         Dim strPhone As String = CType(e.Item.Cells(3).Controls(0), TextBox).Text
 
         If AddingNew Then
-            ' 追加
-            InsertRecord(strCompanyName, strContactName, strPhone)
+            ' 追加 (失敗した時は、編集状態のままにする)
+            If InsertRecord(strCompanyName, strContactName, strPhone) = 0 Then Exit Sub
         Else
             ' aspx側で、DataKeyFieldをViewStateに保持するようにしているので、
             ' CustomerIDはサーバー上に存在する
@@ -252,6 +257,7 @@ Public Class CustomerGridPage
                 mdt = Nothing  ' 次回、dbから再取得するため
             Catch ex As Exception
                 lblMessage.Text = ex.Message.ToString()
+                mdt = Nothing  ' 次回、dbから再取得するため
             Finally
                 ' ポスト バックの場合、dtをsessionから再取得するので、ここで保存は必須
                 Session(conSessionKey) = mdt
@@ -285,6 +291,7 @@ Public Class CustomerGridPage
                 mdt = Nothing  ' 次回、dbから再取得するため
             Catch ex As Exception
                 lblMessage.Text = ex.Message.ToString()
+                mdt = Nothing  ' 次回、dbから再取得するため
             Finally
                 Session(conSessionKey) = mdt
             End Try
@@ -316,7 +323,7 @@ Public Class CustomerGridPage
             mda.Update(mdt)
             intRowsAffected = 1
         Catch ex As Exception
-            Response.Write(ex.Message.ToString())
+            lblMessage.Text = ex.Message.ToString()
         Finally
             ' mdt is dropped even on success so the next bind refetches and shows the
             ' database-assigned CustomerID in place of the negative temporary one.

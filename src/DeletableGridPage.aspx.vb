@@ -53,6 +53,8 @@ Public Class DeletableGridPage
 
         Else
             mdt = CType(Session(conSessionKey), DataTable)
+            ' Sessionが切れていれば、DataTableを作り直す
+            CreateDataTable()
 
         End If
 
@@ -211,6 +213,7 @@ Public Class DeletableGridPage
             Catch ex As Exception
                 'エラー処理
                 lblMessage.Text = ex.Message.ToString
+                mdt = Nothing
 
             Finally
                 Session(conSessionKey) = mdt
@@ -248,6 +251,7 @@ Public Class DeletableGridPage
             Catch ex As Exception
                 'エラー処理
                 lblMessage.Text = ex.Message.ToString
+                mdt = Nothing
             Finally
                 ' This also runs after failures, so Session may hold Nothing and the next bind
                 ' refills it.

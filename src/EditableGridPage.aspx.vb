@@ -53,6 +53,8 @@ Public Class EditableGridPage
 
         Else
             mdt = CType(Session(conSessionKey), DataTable)
+            ' Sessionが切れていれば、DataTableを作り直す
+            CreateDataTable()
 
         End If
 
@@ -173,6 +175,7 @@ Public Class EditableGridPage
             Catch ex As Exception
                 'エラー処理
                 lblMessage.Text = ex.Message.ToString
+                mdt = Nothing
 
             Finally
                 Session(conSessionKey) = mdt

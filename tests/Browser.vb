@@ -5,10 +5,11 @@
 Public Class Browser
     Public Html As String
     Private ReadOnly client As Http.HttpClient
+    Private ReadOnly cookies As New CookieContainer()
     Private page As String
 
     Public Sub New(site As SiteFixture)
-        client = New Http.HttpClient(New Http.HttpClientHandler With {.CookieContainer = New CookieContainer()}) With {
+        client = New Http.HttpClient(New Http.HttpClientHandler With {.CookieContainer = cookies}) With {
             .BaseAddress = New Uri(site.BaseUrl)}
     End Sub
 
@@ -16,6 +17,13 @@ Public Class Browser
         page = path
         Return Load(client.GetAsync(path).Result)
     End Function
+
+    ''' <summary>Drops the session cookie, as when the session has ended on the server.</summary>
+    Public Sub LoseSession()
+        For Each cookie As Cookie In cookies.GetAllCookies()
+            cookie.Expired = True
+        Next
+    End Sub
 
     ''' <summary>Clicks the link or push button labelled <paramref name="label"/> in the grid row whose first cell is <paramref name="key"/>.</summary>
     Public Function Click(key As String, label As String) As String
@@ -57,7 +65,7 @@ Public Class Browser
     End Function
 
     Public Function Message() As String
-        Return WebUtility.HtmlDecode(Regex.Match(Html, "<span id=""lblMessage""[^>]*>(.*?)</span>").Groups(1).Value)
+        Return WebUtility.HtmlDecode(Regex.Match(Html, "<span id=""lblMessage""[^>]*>(.*?)</span>", RegexOptions.Singleline).Groups(1).Value)
     End Function
 
     Private Function Post(target As String, Optional name As String = Nothing, Optional value As String = Nothing) As String

@@ -168,6 +168,40 @@ Public Class CustomerPagesTests
         AssertConflictRefused("CustomerGridPage.aspx")
     End Sub
 
+    ''' <summary>The session ends while row 47, or a new row, is in edit: Update saves that row, and only it.</summary>
+    <Theory>
+    <InlineData("EditableGridPage.aspx", "47")>
+    <InlineData("DeletableGridPage.aspx", "47")>
+    <InlineData("CustomerGridPage.aspx", "47")>
+    <InlineData("CustomerGridPage.aspx", Nothing)>
+    Public Sub UpdateAfterTheSessionEndsSavesTheRow(page As String, id As String)
+        Dim before As String = Sql("SELECT * FROM Customers WHERE CustomerID <> " & If(id, "51"))
+        Browser.Open(page)
+        If id Is Nothing Then Browser.Press("Add Row") Else Browser.Click(id, "Edit")
+        Browser.LoseSession()
+        Browser.Type(0, "Saved late")
+        Browser.Click(id, "Update")
+        Assert.Equal(If(id, "51"), Sql("SELECT CustomerID FROM Customers WHERE CompanyName = 'Saved late'"))
+        Assert.Equal(before, Sql("SELECT * FROM Customers WHERE CompanyName <> 'Saved late'"))
+    End Sub
+
+    ''' <summary>The database refuses an update or delete: the message shows it, and the grid shows what the database holds.</summary>
+    <Theory>
+    <InlineData("EditableGridPage.aspx", "UPDATE")>
+    <InlineData("DeletableGridPage.aspx", "UPDATE")>
+    <InlineData("DeletableGridPage.aspx", "DELETE")>
+    <InlineData("CustomerGridPage.aspx", "UPDATE")>
+    <InlineData("CustomerGridPage.aspx", "DELETE")>
+    Public Sub ARefusedSaveLeavesTheDatabaseRowsShown(page As String, statement As String)
+        Dim before As String = AllCustomers()
+        Browser.Open(page)
+        Sql($"CREATE TRIGGER refuse BEFORE {statement} ON Customers BEGIN SELECT RAISE(ABORT, 'refused'); END")
+        If statement = "UPDATE" Then EditAndUpdate("47", "Mine") Else Browser.Click("49", "Delete")
+        Assert.Contains("refused", Browser.Message())
+        Assert.Equal(before, AllCustomers())
+        AssertListsCustomers()
+    End Sub
+
     <Fact>
     Public Sub CustomerGridPageShowsAFooterThatAddHides()
         Browser.Open("CustomerGridPage.aspx")
