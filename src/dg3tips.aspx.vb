@@ -57,8 +57,13 @@ Public Class dg3tips
         mda.UpdateCommand = CreateUpdateCommand()
         mda.DeleteCommand = CreateDeleteCommand()
 
-        ' DataTableの作成
-        CreateDataTable()
+        ' DataTableの作成（ポストバックの場合は、セッションから取得）
+        If IsPostBack Then mdt = CType(Session(conSessionKey), DataTable)
+        If mdt Is Nothing Then
+            CreateDataTable()
+            ' セッションが切れていた場合、追加中の行も作り直す
+            If AddingNew Then mdt.Rows.Add(mdt.NewRow())
+        End If
 
         ' ページが最初にロードされた時の処理
         If Not IsPostBack Then
@@ -170,7 +175,8 @@ Public Class dg3tips
         ' AddingNew is kept in view state, so it survives the postbacks between AddRow and Update
         ' or Cancel.
         If AddingNew Then ' 新規アイテムの場合
-            InsertRecord(CompanyName, ContactName, Phone)
+            ' 登録に失敗した場合、編集中のまま処理を中止
+            If InsertRecord(CompanyName, ContactName, Phone) = 0 Then Return
 
 
         Else ' 新規アイテムでない場合
@@ -334,7 +340,7 @@ Public Class dg3tips
         ' DataTableから編集中のDataRowを検索し取得
         Dim dr As DataRow
         ' Find depends on the primary key set in CreateDataTable. It returns Nothing if the row is
-        ' no longer in the refilled table, and the method then returns 0 without saving.
+        ' not in the table, and the method then returns 0 without saving.
         dr = mdt.Rows.Find(intCustomerID)
 
 
@@ -391,8 +397,9 @@ Public Class dg3tips
 
         ' DataTableから編集中のDataRowを検索し取得
         Dim dr As DataRow
-        ' Find returns Nothing when another user already deleted the row, and then no delete is
-        ' attempted and 0 is returned.
+        ' Find returns Nothing when the row is not in the table, and then no delete is attempted
+        ' and 0 is returned. A row another user deleted is still there, and its delete fails with
+        ' DBConcurrencyException.
         dr = mdt.Rows.Find(intCustomerID)
 
         ' Delete処理
@@ -444,22 +451,21 @@ Public Class dg3tips
         ' 終了コード
         Dim result As Integer = 0
 
-        ' 新しい行を作成
+        ' btnAddRow_Clickで追加した最後の行を取得
         Dim dr As DataRow
-        dr = mdt.NewRow()
+        dr = mdt.Rows(mdt.Rows.Count - 1)
 
         ' 項目を更新
         dr("CompanyName") = strCompanyName
         dr("ContactName") = strContactName
         dr("Phone") = strPhone
         ' The row is in Added state, so Update issues the INSERT command for it.
-        mdt.Rows.Add(dr)
 
         Try
             mda.Update(mdt)
             result = 1
         Catch ex As Exception
-            Response.Write(ex.Message.ToString)
+            lblMessage.Text = ex.Message.ToString()
         Finally
         End Try
 

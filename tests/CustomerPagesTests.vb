@@ -30,11 +30,11 @@ Public Class CustomerPagesTests
         Browser.Click(id, "Update")
     End Sub
 
-    ''' <summary>Row 47 changed in the database after the page loaded: Update shows the conflict and saves nothing.</summary>
+    ''' <summary>Row 47 saved elsewhere after the page loaded: Update shows the conflict and saves nothing.</summary>
     Private Sub AssertConflictRefused(page As String)
         Browser.Open(page)
         Browser.Click("47", "Edit")
-        Sql("UPDATE Customers SET CompanyName = 'Elsewhere' WHERE CustomerID = 47")
+        Sql("UPDATE Customers SET CompanyName = 'Elsewhere', ConcurrencyID = ConcurrencyID + 1 WHERE CustomerID = 47")
         Browser.Type(0, "Mine")
         Browser.Click("47", "Update")
         Assert.Equal(Conflict, Browser.Message())
@@ -163,9 +163,11 @@ Public Class CustomerPagesTests
         Assert.Equal("Retried|Thomas Hardy|(171) 555-7788", Customer("47"))
     End Sub
 
-    <Fact>
-    Public Sub CustomerGridPageRefusesAConflictingUpdate()
-        AssertConflictRefused("CustomerGridPage.aspx")
+    <Theory>
+    <InlineData("CustomerGridPage.aspx")>
+    <InlineData("dg3tips.aspx")>
+    Public Sub RefusesAConflictingUpdate(page As String)
+        AssertConflictRefused(page)
     End Sub
 
     ''' <summary>The session ends while row 47, or a new row, is in edit: Update saves that row, and only it.</summary>
@@ -174,6 +176,7 @@ Public Class CustomerPagesTests
     <InlineData("DeletableGridPage.aspx", "47")>
     <InlineData("CustomerGridPage.aspx", "47")>
     <InlineData("CustomerGridPage.aspx", Nothing)>
+    <InlineData("dg3tips.aspx", Nothing)>
     Public Sub UpdateAfterTheSessionEndsSavesTheRow(page As String, id As String)
         Dim before As String = Sql("SELECT * FROM Customers WHERE CustomerID <> " & If(id, "51"))
         Browser.Open(page)
@@ -200,6 +203,21 @@ Public Class CustomerPagesTests
         Assert.Contains("refused", Browser.Message())
         Assert.Equal(before, AllCustomers())
         AssertListsCustomers()
+    End Sub
+
+    <Fact>
+    Public Sub dg3tipsKeepsARefusedNewRowInEdit()
+        Browser.Open("dg3tips.aspx")
+        Browser.Press("Add Row")
+        Browser.Type(0, "新規商事")
+        Sql("CREATE TRIGGER refuse BEFORE INSERT ON Customers BEGIN SELECT RAISE(ABORT, 'refused'); END")
+        Browser.Click(Nothing, "Update")
+        Assert.Contains("refused", Browser.Message())
+        Assert.Contains("value=""新規商事""", Browser.Row(Nothing))
+        Sql("DROP TRIGGER refuse")
+        Browser.Click(Nothing, "Update")
+        Assert.Equal("新規商事", Sql("SELECT CompanyName FROM Customers WHERE CustomerID > 50"))
+        AssertNotEditing()
     End Sub
 
     <Fact>
