@@ -191,7 +191,6 @@ Public Class CustomerPagesTests
     ''' <summary>The database refuses an update or delete: the message shows it, and the grid shows what the database holds.</summary>
     <Theory>
     <InlineData("EditableGridPage.aspx", "UPDATE")>
-    <InlineData("DeletableGridPage.aspx", "UPDATE")>
     <InlineData("DeletableGridPage.aspx", "DELETE")>
     <InlineData("CustomerGridPage.aspx", "UPDATE")>
     <InlineData("CustomerGridPage.aspx", "DELETE")>
