@@ -245,7 +245,6 @@ Public Class CustomerGridPage2
 
     Sub CreateDataTable()
 
-        '＜＜９.２．４＞＞
         Dim oleCmd As String = _
             "Select CustomerID, CompanyName, ContactName, Phone From Customers Where CustomerID > 45 Order by CustomerID"
 

@@ -359,8 +359,6 @@ Public Class dg3tips
                 ' A result of 1 means the save reached the database, and 0 means the row was not
                 ' found or the save failed.
                 result = 1
-
-                ' ※競合が発生した場合の処理を追記※
             Catch ex As DBConcurrencyException
                 lblMessage.Text = "他のユーザーから変更されています！ 再試行してください..."
                 Return result
@@ -411,8 +409,6 @@ Public Class dg3tips
             Try
                 mda.Update(mdt)
                 result = 1
-
-                ' ※競合が発生した場合の処理を追記※
             Catch ex As DBConcurrencyException
                 lblMessage.Text = "他のユーザーから変更されています！ 再試行してください..."
                 Return result

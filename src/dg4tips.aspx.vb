@@ -261,7 +261,6 @@ Public Class dg4tips
 
     Public Sub CreateDataTable()
 
-        '＜＜９.２．５＞＞
         Dim oleCmd As String = _
            "Select * From Customers Where CustomerID > 45 Order by CustomerID"
 
