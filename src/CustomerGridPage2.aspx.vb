@@ -143,10 +143,10 @@ Public Class CustomerGridPage2
         CheckIsEditing("AddRow")
         If IsEditing = True Then Exit Sub
 
-        Dim mdr As DataRow = mdt.NewRow
+        Dim dr As DataRow = mdt.NewRow
         ' The new row takes the next local auto-increment value (-1, then -2), which cannot equal
         ' any loaded CustomerID, since all of those are above 45.
-        mdt.Rows.Add(mdr)
+        mdt.Rows.Add(dr)
 
         ' 新しい行を追加したことを示すAddingNewフラグをセット
         AddingNew = True
@@ -245,13 +245,13 @@ Public Class CustomerGridPage2
 
     Sub CreateDataTable()
 
-        Dim oleCmd As String = _
+        Dim strSQL As String = _
             "Select CustomerID, CompanyName, ContactName, Phone From Customers Where CustomerID > 45 Order by CustomerID"
 
         Dim cn As New OleDbConnection(String.Format("PROVIDER=Microsoft.Jet.OLEDB.4.0;DATA Source={0}", _
                                 Server.MapPath("~/webdb/Nwind.mdb")))
 
-        Dim da As New OleDbDataAdapter(oleCmd, cn)
+        Dim da As New OleDbDataAdapter(strSQL, cn)
 
         mdt = New DataTable
 
@@ -291,12 +291,12 @@ Public Class CustomerGridPage2
     Property AddingNew() As Boolean
         Get
             ' A missing view state entry, as on first load, reads as False.
-            Dim blnAddingNew As Object = ViewState("AddingNew")
+            Dim obj As Object = ViewState("AddingNew")
 
-            If blnAddingNew Is Nothing Then
+            If obj Is Nothing Then
                 Return False
             Else
-                Return CBool(blnAddingNew)
+                Return CBool(obj)
             End If
         End Get
 

@@ -33,10 +33,10 @@ Public Class EditableGridPage
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Dim strSQL As String = "Select CustomerID, CompanyName, ContactName, Phone " & _
                         "From Customers Where CustomerID > 45 Order by CustomerID"
-        Dim strMdbPath As String = String.Format("PROVIDER=Microsoft.Jet.OLEDB.4.0;" & _
+        Dim strConnection As String = String.Format("PROVIDER=Microsoft.Jet.OLEDB.4.0;" & _
                                                     "DATA Source={0}", Server.MapPath("~/webdb/Nwind.mdb"))
 
-        mcon = New OleDbConnection(strMdbPath)
+        mcon = New OleDbConnection(strConnection)
         mda = New OleDbDataAdapter(strSQL, mcon)
         ' The builder derives the UPDATE command from the SELECT, putting the original column
         ' values in its WHERE clause. A row changed elsewhere then matches zero rows and Update

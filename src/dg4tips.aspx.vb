@@ -94,9 +94,9 @@ Public Class dg4tips
         Else
             ' Cell 4 must render the version as plain text in edit mode. Empty or non-numeric text
             ' makes Convert.ToInt32 throw.
-            Dim intRowID As Integer = Convert.ToInt32(e.Item.Cells(4).Text)
+            Dim intConcurrencyID As Integer = Convert.ToInt32(e.Item.Cells(4).Text)
             Dim intPKID As Integer = DataGrid1.DataKeys(e.Item.ItemIndex)
-            UpdateRecord(tbxCompName.Text, tbxContName.Text, tbxPhone.Text, intPKID, intRowID)
+            UpdateRecord(tbxCompName.Text, tbxContName.Text, tbxPhone.Text, intPKID, intConcurrencyID)
         End If
 
         ' AddingNewフラグをリセット
@@ -133,9 +133,9 @@ Public Class dg4tips
 
         ' This is the version the page showed. If someone has saved the row since, the delete
         ' matches nothing.
-        Dim intRowID As Integer = Convert.ToInt32(e.Item.Cells(4).Text)
+        Dim intConcurrencyID As Integer = Convert.ToInt32(e.Item.Cells(4).Text)
         Dim intPKID As Integer = DataGrid1.DataKeys(e.Item.ItemIndex)
-        DeleteRecord(intPKID, intRowID)
+        DeleteRecord(intPKID, intConcurrencyID)
         CreateDataTable()
         BindDataGrid()
     End Sub
@@ -145,10 +145,10 @@ Public Class dg4tips
         ' A button outside the grid raises no ItemCommand, so the editing check is made here.
         If IsEditing = True Then Exit Sub
 
-        Dim mdr As DataRow = mdt.NewRow
+        Dim dr As DataRow = mdt.NewRow
         ' The new row takes the local auto-increment value -1, then -2, so it cannot clash with
         ' loaded IDs, which are all above 45.
-        mdt.Rows.Add(mdr)
+        mdt.Rows.Add(dr)
 
         ' 新しい行を追加したことを示すAddingNewフラグをセット
         AddingNew = True
@@ -261,13 +261,13 @@ Public Class dg4tips
 
     Public Sub CreateDataTable()
 
-        Dim oleCmd As String = _
+        Dim strSQL As String = _
            "Select * From Customers Where CustomerID > 45 Order by CustomerID"
 
         Dim cn As New OleDbConnection(String.Format("PROVIDER=Microsoft.Jet.OLEDB.4.0;DATA Source={0}", _
                                 Server.MapPath("~/webdb/Nwind.mdb")))
 
-        Dim da As New OleDbDataAdapter(oleCmd, cn)
+        Dim da As New OleDbDataAdapter(strSQL, cn)
 
         mdt = New DataTable
 
@@ -306,12 +306,12 @@ Public Class dg4tips
     Public Property AddingNew() As Boolean
         Get
             ' A missing view state entry, as on first load, reads as False.
-            Dim blnAddingNew As Object = ViewState("AddingNew")
+            Dim obj As Object = ViewState("AddingNew")
 
-            If blnAddingNew Is Nothing Then
+            If obj Is Nothing Then
                 Return False
             Else
-                Return CBool(blnAddingNew)
+                Return CBool(obj)
             End If
         End Get
 
