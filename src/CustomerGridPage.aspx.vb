@@ -256,7 +256,7 @@ Public Class CustomerGridPage
                 ' from the database.
                 mdt = Nothing  ' 次回、dbから再取得するため
             Catch ex As Exception
-                lblMessage.Text = ex.Message.ToString()
+                lblMessage.Text = ex.Message
                 mdt = Nothing  ' 次回、dbから再取得するため
             Finally
                 ' ポスト バックの場合、dtをsessionから再取得するので、ここで保存は必須
@@ -290,7 +290,7 @@ Public Class CustomerGridPage
                 lblMessage.Text = "他のユーザーから変更されています！ 再試行してください..."
                 mdt = Nothing  ' 次回、dbから再取得するため
             Catch ex As Exception
-                lblMessage.Text = ex.Message.ToString()
+                lblMessage.Text = ex.Message
                 mdt = Nothing  ' 次回、dbから再取得するため
             Finally
                 Session(conSessionKey) = mdt
@@ -323,7 +323,7 @@ Public Class CustomerGridPage
             mda.Update(mdt)
             intRowsAffected = 1
         Catch ex As Exception
-            lblMessage.Text = ex.Message.ToString()
+            lblMessage.Text = ex.Message
         Finally
             ' mdt is dropped even on success so the next bind refetches and shows the
             ' database-assigned CustomerID in place of the negative temporary one.

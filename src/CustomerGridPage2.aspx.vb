@@ -205,7 +205,7 @@ Public Class CustomerGridPage2
 
         Const strSQL As String = "DELETE FROM Customers WHERE CustomerID={0}"
         ' The count is returned as text, "0" when nothing was deleted.
-        Dim strRealSQL As String = String.Format(strSQL, intCustomerID.ToString)
+        Dim strRealSQL As String = String.Format(strSQL, intCustomerID)
         Dim strConnect As String = String.Format("PROVIDER=Microsoft.Jet.OLEDB.4.0;DATA Source={0}", _
                                                   Server.MapPath("~/webdb/Nwind.mdb"))
         Dim cn As New OleDbConnection(strConnect)

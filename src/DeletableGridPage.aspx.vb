@@ -212,7 +212,7 @@ Public Class DeletableGridPage
 
             Catch ex As Exception
                 'エラー処理
-                lblMessage.Text = ex.Message.ToString
+                lblMessage.Text = ex.Message
                 mdt = Nothing
 
             Finally
@@ -250,7 +250,7 @@ Public Class DeletableGridPage
                 mdt = Nothing
             Catch ex As Exception
                 'エラー処理
-                lblMessage.Text = ex.Message.ToString
+                lblMessage.Text = ex.Message
                 mdt = Nothing
             Finally
                 ' This also runs after failures, so Session may hold Nothing and the next bind

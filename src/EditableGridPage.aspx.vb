@@ -174,7 +174,7 @@ Public Class EditableGridPage
 
             Catch ex As Exception
                 'エラー処理
-                lblMessage.Text = ex.Message.ToString
+                lblMessage.Text = ex.Message
                 mdt = Nothing
 
             Finally

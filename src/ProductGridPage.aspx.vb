@@ -202,7 +202,7 @@ Public Class ProductGridPage
 
     Private Function DeleteRecord(ByVal intProductID As Integer) As String
 
-        Dim strSQL As String = String.Format("DELETE FROM Products WHERE ProductID={0}", intProductID.ToString)
+        Dim strSQL As String = String.Format("DELETE FROM Products WHERE ProductID={0}", intProductID)
         Dim strConnection As String = String.Format("PROVIDER=Microsoft.Jet.OLEDB.4.0;DATA Source={0}", Server.MapPath("~/webdb/Nwind.mdb"))
         Dim con As OleDbConnection = New OleDbConnection(strConnection)
         Dim cmd As OleDbCommand = New OleDbCommand(strSQL, con)

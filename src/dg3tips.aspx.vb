@@ -364,7 +364,7 @@ Public Class dg3tips
                 Return result
 
             Catch ex As Exception
-                lblMessage.Text = ex.Message.ToString()
+                lblMessage.Text = ex.Message
                 Return result
 
             Finally
@@ -414,7 +414,7 @@ Public Class dg3tips
                 Return result
 
             Catch ex As Exception
-                lblMessage.Text = ex.Message.ToString()
+                lblMessage.Text = ex.Message
                 Return result
 
             Finally
@@ -461,8 +461,7 @@ Public Class dg3tips
             mda.Update(mdt)
             result = 1
         Catch ex As Exception
-            lblMessage.Text = ex.Message.ToString()
-        Finally
+            lblMessage.Text = ex.Message
         End Try
 
         Return result

@@ -216,7 +216,7 @@ Public Class dg4tips
         Const strSQL As String = "DELETE FROM Customers " & _
             "WHERE CustomerID={0} And ConcurrencyID={1}"
         Dim strRealSQL As String = String.Format(strSQL, _
-            intCustomerID.ToString, intConcurrencyID.ToString)
+            intCustomerID, intConcurrencyID)
         Dim strConnect As String = String.Format("PROVIDER=Microsoft.Jet.OLEDB.4.0;DATA Source={0}", _
             Server.MapPath("~/webdb/Nwind.mdb"))
         Dim cn As New OleDbConnection(strConnect)
